@@ -1,5 +1,5 @@
 Imports System.Math
-Public Class quavato_class1
+Public Class mnd_class1
 
     Structure f15_14s
         ''' <summary>
