@@ -59,7 +59,9 @@ public class ProgramTests
     var rows = Run("3");
     Assert.Equal(8760, rows.Length);
     Assert.Equal(0, Value(rows[196 * 24 + 1], 1));
-    Assert.True(Value(rows[196 * 24 + 12], 1) > 0);
+    var noon = rows[196 * 24 + 12];
+    Assert.True(Value(noon, 1) > 0);
+    Assert.InRange(Value(noon, 11), 1, Value(noon, 1));
   }
 
   [Fact]

@@ -603,20 +603,20 @@ Public Module mnd_module1
                             dd2 = dd(dofy, hi + 1)
                             ghh2 = ghlum(dofy, hi + 1)
                         Else
-                            ' At hour 23, ta, ff and tatp take the next day's hour 0. On day 365
-                            ' or later, the current hour is reused, so the interpolation slope is
-                            ' zero.
+                            ' At hour 23, the next-hour values are the next day's hour 0. On day
+                            ' 365 or later, the current hour is reused, so the interpolation slope
+                            ' is zero.
                             If dofy < 365 Then
                                 ta2 = ta(dofy + 1, 0)
                                 ff2 = ff(dofy + 1, 0)
                                 tatp2 = tatp(dofy + 1, 0)
-                                iru2 = iru(dofy, 0)
-                                ird2 = ird(dofy, 0)
-                                prs2 = prs(dofy, 0)
-                                ppt2 = ppt(dofy, 0)
-                                bew2 = bew(dofy, 0)
-                                dd2 = dd(dofy, 0)
-                                ghh2 = ghlum(dofy, 0)
+                                iru2 = iru(dofy + 1, 0)
+                                ird2 = ird(dofy + 1, 0)
+                                prs2 = prs(dofy + 1, 0)
+                                ppt2 = ppt(dofy + 1, 0)
+                                bew2 = bew(dofy + 1, 0)
+                                dd2 = dd(dofy + 1, 0)
+                                ghh2 = ghlum(dofy + 1, 0)
                             Else
                                 ta2 = ta(dofy, hi)
                                 ff2 = ff(dofy, hi)
@@ -649,13 +649,13 @@ Public Module mnd_module1
                                 h1 = ta(dofy - 1, 23)
                                 wd1m = ff(dofy - 1, 23)
                                 td1m = tatp(dofy - 1, 23)
-                                rrr1m = iru(dofy, 23)
-                                tfp1m = ird(dofy, 23)
-                                sh1m = prs(dofy, 23)
-                                gh1m = ppt(dofy, 23)
-                                h = bew(dofy, 23)
-                                d = dd(dofy, 23)
-                                hzm = ghlum(dofy, 23)
+                                rrr1m = iru(dofy - 1, 23)
+                                tfp1m = ird(dofy - 1, 23)
+                                sh1m = prs(dofy - 1, 23)
+                                gh1m = ppt(dofy - 1, 23)
+                                h = bew(dofy - 1, 23)
+                                d = dd(dofy - 1, 23)
+                                hzm = ghlum(dofy - 1, 23)
                             Else
                                 h1 = ta(dofy, hi)
                                 wd1m = ff(dofy, hi)

@@ -82,6 +82,11 @@ Public Class MeteoTests
             Assert.Equal(minutes.fd(0, j), minutes.fd(9, j) + minutes.fd(10, j), 2)
         Next
         Assert.Equal(hours.fd(0, 196 * 24 + 12), sum / 60, 1)
+        ' The interpolation runs on across midnight: the step into a new day is the step before it.
+        For j As Integer = 1440 To 525599 Step 1440
+            Dim stepIn As Double = minutes.fd(13, j) - minutes.fd(13, j - 1)
+            Assert.InRange(Math.Abs(stepIn - (minutes.fd(13, j - 1) - minutes.fd(13, j - 2))), 0, 0.01)
+        Next
     End Sub
 
 End Class
