@@ -21,7 +21,9 @@ public class ProgramTests
       .GetMethod("Main", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Static);
     main.Invoke(null, new object[] { args.Take(argCount).ToArray() });
     if (!File.Exists(Output + mode + ".xml")) return null;
-    return XDocument.Load(Output + mode + ".xml").Root.Elements("entry").ToArray();
+    var rows = XDocument.Load(Output + mode + ".xml").Root.Elements("entry").ToArray();
+    File.Delete(Output + mode + ".xml");
+    return rows;
   }
 
   private static float Value(XElement entry, int column)

@@ -117,8 +117,8 @@ Public Module Chain_algorithms
             For d As Integer = 0 To n - 1
                 Dim cloud As Double = Math.Min(1, Math.Max(0, 1 - kt(d) / 0.75))
                 Dim rain As Double = If(wet.Contains(d), site(4, m) * (1 - kt(d)) / share / 24, 0)
+                Dim i As Integer = d0 + d
                 For h As Integer = 0 To 23
-                    Dim i As Integer = d0 + d
                     dh(i, h) = If(g(d, h) > 0, CSng(Erbs(bew(i, h) / g(d, h)) * bew(i, h)), 0)
                     bkz(i, h) = bew(i, h) - dh(i, h)
                     ghlum(i, h) = 100 * bkz(i, h) + 120 * dh(i, h)
