@@ -224,7 +224,11 @@ namespace meteo_nl
                  break;
           }
         }
-        catch {}
+        catch (Exception ex)
+        {
+          Console.Error.WriteLine (ex.Message);
+          Environment.ExitCode = 1;
+        }
       }
     }
   }

@@ -12,17 +12,18 @@ public class ProgramTests
   private static readonly string Output = Path.Combine(Path.GetTempPath(), "meteonl-tests-");
 
   // Runs meteonl's Main at Zürich and returns the entries of the XML it writes.
-  private static XElement[] Run(string mode, int argCount = 11)
+  private static XElement[] Run(string mode, int argCount = 11, string output = null)
   {
+    output = output ?? Output;
     string[] args = { mode, "47.38", "8.57", "556", "1", "0", "1990", "2005",
-                      Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data") + "/", Output, mode };
+                      Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data") + "/", output, mode };
     File.Delete(Output + mode + ".xml");
     var main = System.Reflection.Assembly.Load("meteonl").GetType("meteo_nl.Program")
       .GetMethod("Main", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Static);
     main.Invoke(null, new object[] { args.Take(argCount).ToArray() });
-    if (!File.Exists(Output + mode + ".xml")) return null;
-    var rows = XDocument.Load(Output + mode + ".xml").Root.Elements("entry").ToArray();
-    File.Delete(Output + mode + ".xml");
+    if (!File.Exists(output + mode + ".xml")) return null;
+    var rows = XDocument.Load(output + mode + ".xml").Root.Elements("entry").ToArray();
+    File.Delete(output + mode + ".xml");
     return rows;
   }
 
@@ -35,6 +36,20 @@ public class ProgramTests
   public void WrongArgumentCountWritesNothing()
   {
     Assert.Null(Run("1", 10));
+  }
+
+  [Fact]
+  public void AnOutputThatCannotBeWrittenIsReported()
+  {
+    var stderr = Console.Error;
+    var error = new StringWriter();
+    Console.SetError(error);
+    Assert.Null(Run("1", 11, Output + "no-such-folder/"));
+    Console.SetError(stderr);
+    int code = Environment.ExitCode;
+    Environment.ExitCode = 0;
+    Assert.Equal(1, code);
+    Assert.NotEqual("", error.ToString());
   }
 
   [Fact]

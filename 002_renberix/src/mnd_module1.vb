@@ -156,6 +156,8 @@ Public Module mnd_module1
 
             Return rec
         Catch ex As Exception
+            ' Any other failure, such as a message that Fix cannot read, sets the status back to -999.
+            rec.fd(0, 14) = -999.0F
             Return rec
         End Try
 
@@ -352,6 +354,7 @@ Public Module mnd_module1
             Return rec
 
         Catch ex As Exception
+            rec.fd(0, 366) = -999.0F
             Return rec
         End Try
     End Function
@@ -492,6 +495,7 @@ Public Module mnd_module1
             Return rec
 
         Catch ex As Exception
+            rec.fd(0, 8761) = -999.0F
             Return rec
         End Try
     End Function
@@ -689,7 +693,7 @@ Public Module mnd_module1
                                 pptm = (mi - 30) / 60 * (ppt2 - ppt(dofy, hi)) + ppt(dofy, hi)
                                 bewm = (mi - 30) / 60 * (bew2 - bew(dofy, hi)) + bew(dofy, hi)
                                 zlage = (mi - 30) / 60 * (ghh2 - ghlum(dofy, hi)) + ghlum(dofy, hi)
-                                ddm = d
+                                ddm = dd2
                             Else
                                 tfpm = (mi - 30) / 60 * (ta(dofy, hi) - h1) + ta(dofy, hi)
                                 lwm = (mi - 30) / 60 * (ff(dofy, hi) - wd1m) + ff(dofy, hi)
@@ -700,7 +704,7 @@ Public Module mnd_module1
                                 pptm = (mi - 30) / 60 * (ppt(dofy, hi) - gh1m) + ppt(dofy, hi)
                                 bewm = (mi - 30) / 60 * (bew(dofy, hi) - h) + bew(dofy, hi)
                                 zlage = (mi - 30) / 60 * (ghlum(dofy, hi) - hzm) + ghlum(dofy, hi)
-                                ddm = dd2
+                                ddm = d
                             End If
                             ' Minute of day is hi x 60 + mi; for example, 13:05 gives 785. A
                             ' generated minute value is used only when it is above -999 and ghmi
@@ -750,6 +754,7 @@ Public Module mnd_module1
             Return rec
 
         Catch ex As Exception
+            rec.fd(0, 525601) = -999.0F
             Return rec
         End Try
     End Function
@@ -825,6 +830,7 @@ Public Module mnd_module1
             connection1.Close()
         Catch ex As Exception
             Dim message As String = ex.Message
+            connection1.Close()
 
             ' Only the message survives the rethrow. The original exception type and stack trace
             ' are lost.

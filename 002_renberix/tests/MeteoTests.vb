@@ -24,6 +24,17 @@ Public Class MeteoTests
     End Sub
 
     <Fact>
+    Public Sub MonthlyTableWithoutTheStationsRowsIsNoSuccess()
+        Dim folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "renberix-tests-rowless") & "/"
+        IO.Directory.CreateDirectory(folder)
+        IO.File.Copy(Data & "stn2005v.mdb", folder & "stn2005v.mdb", True)
+        IO.File.WriteAllText(folder & "dat2005pwv.mdb", IO.File.ReadLines(Data & "dat2005pwv.mdb").First())
+        Dim status As Single = mnd_module1.get_meteo_m(47.38, 8.57, 556, 1, 0, 1990, 2005, folder).fd(0, 14)
+        IO.Directory.Delete(folder, True)
+        Assert.Equal(-999.0F, status)
+    End Sub
+
+    <Fact>
     Public Sub PeriodSetsAndAltitudeChangeTheTemperature()
         Dim t As Single = YearTemperature(556, 1961)
         Assert.NotEqual(t, YearTemperature(556, 1996))
@@ -82,6 +93,9 @@ Public Class MeteoTests
             Assert.Equal(minutes.fd(0, j), minutes.fd(9, j) + minutes.fd(10, j), 2)
         Next
         Assert.Equal(hours.fd(0, 196 * 24 + 12), sum / 60, 1)
+        ' A minute's wind direction is that of the neighbouring hour on its side of the half hour.
+        Assert.Equal(hours.fd(1, 196 * 24 + 11), minutes.fd(1, (196 * 24 + 12) * 60 + 15))
+        Assert.Equal(hours.fd(1, 196 * 24 + 13), minutes.fd(1, (196 * 24 + 12) * 60 + 45))
         ' The interpolation runs on across midnight: the step into a new day is the step before it.
         For j As Integer = 1440 To 525599 Step 1440
             Dim stepIn As Double = minutes.fd(13, j) - minutes.fd(13, j - 1)
