@@ -224,15 +224,18 @@ Public Module Chain_algorithms
         Dim rows As New List(Of Double())
         Dim connection As New OleDbConnection("Provider=Microsoft.Jet.OleDb.4.0;Data Source=" & datadir & db)
         connection.Open()
-        Dim command As New OleDbCommand(sql, connection)
-        For Each v In values
-            command.Parameters.AddWithValue("?", v)
-        Next
-        Dim reader As OleDbDataReader = command.ExecuteReader()
-        While reader.Read()
-            rows.Add(cols.Select(Function(c) CDbl(reader(c))).ToArray())
-        End While
-        connection.Close()
+        Try
+            Dim command As New OleDbCommand(sql, connection)
+            For Each v In values
+                command.Parameters.AddWithValue("?", v)
+            Next
+            Dim reader As OleDbDataReader = command.ExecuteReader()
+            While reader.Read()
+                rows.Add(cols.Select(Function(c) CDbl(reader(c))).ToArray())
+            End While
+        Finally
+            connection.Close()
+        End Try
         Return rows
     End Function
 
