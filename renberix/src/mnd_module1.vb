@@ -172,7 +172,7 @@ Public Module mnd_module1
         Dim i As Long
         Dim j As Long
         Dim azimut_d As Single
-        Dim Xs, Ys, gh_sum, dh_sum, bkz_sum, hog_sum, huntog_sum As Single
+        Dim Xs, Ys, gh_sum, dh_sum, bkz_sum, ff_sum, ghlum_sum As Single
         Dim ta_sum, iru_sum, ird_sum, ppt_sum, prs_sum, tatp_sum As Single
         Dim month1 As Short
         Dim rec As mnd_class1.f367_14s
@@ -247,9 +247,9 @@ Public Module mnd_module1
                     dofy = dofm + tnr(month1 + 1, sy(month1 + 1))
 
                     gh_sum = 0.0F
-                    hog_sum = 0.0F
+                    ff_sum = 0.0F
                     azimut_d = 0.0F
-                    huntog_sum = 0.0F
+                    ghlum_sum = 0.0F
                     Ys = 0.0F
                     Xs = 0.0F
                     ta_sum = 0.0F
@@ -268,7 +268,7 @@ Public Module mnd_module1
                         ' to radians.
                         Ys += (ff(dofy, hi) * System.Math.Sin(dd(dofy, hi) * 0.01745329))
                         Xs += (ff(dofy, hi) * System.Math.Cos(dd(dofy, hi) * 0.01745329))
-                        hog_sum += ff(dofy, hi)
+                        ff_sum += ff(dofy, hi)
                         ppt_sum += ppt(dofy, hi)
                         prs_sum += prs(dofy, hi)
                         ta_sum += ta(dofy, hi)
@@ -279,7 +279,7 @@ Public Module mnd_module1
                         Else
                             dh_sum += dh(dofy, hi)
                         End If
-                        huntog_sum += ghlum(dofy, hi)
+                        ghlum_sum += ghlum(dofy, hi)
                         iru_sum += -iru(dofy, hi)
                         ird_sum += ird(dofy, hi)
                     Next
@@ -297,13 +297,13 @@ Public Module mnd_module1
                         azimut_d = 360.0F
                     ElseIf Xs < 0 Then
                         azimut_d = 180.0F
-                    ElseIf hog_sum = 0 Then
+                    ElseIf ff_sum = 0 Then
                         azimut_d = 0.0F
                     End If
 
                     rec.fd(1, j) = azimut_d
-                    rec.fd(2, j) = hog_sum / 24.0F
-                    rec.fd(3, j) = 0.97 * hog_sum / 24.0
+                    rec.fd(2, j) = ff_sum / 24.0F
+                    rec.fd(3, j) = 0.97 * ff_sum / 24.0
                     rec.fd(4, j) = -999.0F
                     ' Row 5 is a daily sum, while all other rows are 24-hour means.
                     rec.fd(5, j) = ppt_sum
@@ -314,7 +314,7 @@ Public Module mnd_module1
                     rec.fd(8, j) = rhcalc(tatp_sum / 24.0F, ta_sum / 24.0F)
                     rec.fd(9, j) = bkz_sum / 24.0F
                     rec.fd(10, j) = dh_sum / 24.0F
-                    rec.fd(11, j) = huntog_sum / 24.0F
+                    rec.fd(11, j) = ghlum_sum / 24.0F
                     rec.fd(12, j) = iru_sum / 24.0F
                     rec.fd(13, j) = ird_sum / 24.0F
                 Next dofm
@@ -507,12 +507,12 @@ Public Module mnd_module1
     Public Function get_meteo_min(ByVal lat As Single, ByVal lon As Single, ByVal alt As Single, ByVal tzone As Single, ByVal lage As Short, ByVal beginnP As Short, ByVal endP As Short, ByVal datapath As String) As mnd_class1.f525602_14s
         Dim i As Long
         Dim j As Long
-        Dim zlage As Single
-        Dim h1, ta2, tatp2, tfpm, luatpm As Single
-        Dim dd2, ff2, bew2, iru2, ird2, ghh2, prs2, gh1m, ppt2 As Single
-        Dim sh1m, wd1m, td1m, tfp1m, rrr1m, lwm As Single
-        Dim h, d, hzm As Single
-        Dim rrrm, tfm, shm, pptm, bewm, ddm As Single
+        Dim ghhm As Single
+        Dim ta1, ta2, tatp2, tam, tatpm As Single
+        Dim dd2, ff2, bew2, iru2, ird2, ghh2, prs2, ppt1, ppt2 As Single
+        Dim prs1, ff1, tatp1, ird1, iru1, ffm As Single
+        Dim bew1, dd1, ghh1 As Single
+        Dim irum, irdm, prsm, pptm, bewm, ddm As Single
         Dim ldm As Long
         Dim mi As Short
         Dim month1 As Short
@@ -638,39 +638,39 @@ Public Module mnd_module1
                         ' Previous-hour values follow the same pattern. Hour 0 of day 0 reuses its
                         ' own hour.
                         If hi > 0 Then
-                            h1 = ta(dofy, hi - 1)
-                            wd1m = ff(dofy, hi - 1)
-                            td1m = tatp(dofy, hi - 1)
-                            rrr1m = iru(dofy, hi - 1)
-                            tfp1m = ird(dofy, hi - 1)
-                            sh1m = prs(dofy, hi - 1)
-                            gh1m = ppt(dofy, hi - 1)
-                            h = bew(dofy, hi - 1)
-                            d = dd(dofy, hi - 1)
-                            hzm = ghlum(dofy, hi - 1)
+                            ta1 = ta(dofy, hi - 1)
+                            ff1 = ff(dofy, hi - 1)
+                            tatp1 = tatp(dofy, hi - 1)
+                            iru1 = iru(dofy, hi - 1)
+                            ird1 = ird(dofy, hi - 1)
+                            prs1 = prs(dofy, hi - 1)
+                            ppt1 = ppt(dofy, hi - 1)
+                            bew1 = bew(dofy, hi - 1)
+                            dd1 = dd(dofy, hi - 1)
+                            ghh1 = ghlum(dofy, hi - 1)
                         Else
                             If dofy > 0 Then
-                                h1 = ta(dofy - 1, 23)
-                                wd1m = ff(dofy - 1, 23)
-                                td1m = tatp(dofy - 1, 23)
-                                rrr1m = iru(dofy - 1, 23)
-                                tfp1m = ird(dofy - 1, 23)
-                                sh1m = prs(dofy - 1, 23)
-                                gh1m = ppt(dofy - 1, 23)
-                                h = bew(dofy - 1, 23)
-                                d = dd(dofy - 1, 23)
-                                hzm = ghlum(dofy - 1, 23)
+                                ta1 = ta(dofy - 1, 23)
+                                ff1 = ff(dofy - 1, 23)
+                                tatp1 = tatp(dofy - 1, 23)
+                                iru1 = iru(dofy - 1, 23)
+                                ird1 = ird(dofy - 1, 23)
+                                prs1 = prs(dofy - 1, 23)
+                                ppt1 = ppt(dofy - 1, 23)
+                                bew1 = bew(dofy - 1, 23)
+                                dd1 = dd(dofy - 1, 23)
+                                ghh1 = ghlum(dofy - 1, 23)
                             Else
-                                h1 = ta(dofy, hi)
-                                wd1m = ff(dofy, hi)
-                                td1m = tatp(dofy, hi)
-                                rrr1m = iru(dofy, hi)
-                                tfp1m = ird(dofy, hi)
-                                sh1m = prs(dofy, hi)
-                                gh1m = ppt(dofy, hi)
-                                h = bew(dofy, hi)
-                                d = dd(dofy, hi)
-                                hzm = ghlum(dofy, hi)
+                                ta1 = ta(dofy, hi)
+                                ff1 = ff(dofy, hi)
+                                tatp1 = tatp(dofy, hi)
+                                iru1 = iru(dofy, hi)
+                                ird1 = ird(dofy, hi)
+                                prs1 = prs(dofy, hi)
+                                ppt1 = ppt(dofy, hi)
+                                bew1 = bew(dofy, hi)
+                                dd1 = dd(dofy, hi)
+                                ghh1 = ghlum(dofy, hi)
                             End If
                         End If
 
@@ -684,27 +684,27 @@ Public Module mnd_module1
                                 ' hour: with ta = 10 and a previous value of 8, it gives -0.5 x 2
                                 ' + 10 = 9. The / operator keeps (mi - 30) / 60 fractional,
                                 ' whereas \ would truncate it to 0.
-                                tfpm = (mi - 30) / 60 * (ta2 - ta(dofy, hi)) + ta(dofy, hi)
-                                lwm = (mi - 30) / 60 * (ff2 - ff(dofy, hi)) + ff(dofy, hi)
-                                luatpm = (mi - 30) / 60 * (tatp2 - tatp(dofy, hi)) + tatp(dofy, hi)
-                                rrrm = (mi - 30) / 60 * (iru2 - iru(dofy, hi)) + iru(dofy, hi)
-                                tfm = (mi - 30) / 60 * (ird2 - ird(dofy, hi)) + ird(dofy, hi)
-                                shm = (mi - 30) / 60 * (prs2 - prs(dofy, hi)) + prs(dofy, hi)
+                                tam = (mi - 30) / 60 * (ta2 - ta(dofy, hi)) + ta(dofy, hi)
+                                ffm = (mi - 30) / 60 * (ff2 - ff(dofy, hi)) + ff(dofy, hi)
+                                tatpm = (mi - 30) / 60 * (tatp2 - tatp(dofy, hi)) + tatp(dofy, hi)
+                                irum = (mi - 30) / 60 * (iru2 - iru(dofy, hi)) + iru(dofy, hi)
+                                irdm = (mi - 30) / 60 * (ird2 - ird(dofy, hi)) + ird(dofy, hi)
+                                prsm = (mi - 30) / 60 * (prs2 - prs(dofy, hi)) + prs(dofy, hi)
                                 pptm = (mi - 30) / 60 * (ppt2 - ppt(dofy, hi)) + ppt(dofy, hi)
                                 bewm = (mi - 30) / 60 * (bew2 - bew(dofy, hi)) + bew(dofy, hi)
-                                zlage = (mi - 30) / 60 * (ghh2 - ghlum(dofy, hi)) + ghlum(dofy, hi)
+                                ghhm = (mi - 30) / 60 * (ghh2 - ghlum(dofy, hi)) + ghlum(dofy, hi)
                                 ddm = dd2
                             Else
-                                tfpm = (mi - 30) / 60 * (ta(dofy, hi) - h1) + ta(dofy, hi)
-                                lwm = (mi - 30) / 60 * (ff(dofy, hi) - wd1m) + ff(dofy, hi)
-                                luatpm = (mi - 30) / 60 * (tatp(dofy, hi) - td1m) + tatp(dofy, hi)
-                                rrrm = (mi - 30) / 60 * (iru(dofy, hi) - rrr1m) + iru(dofy, hi)
-                                tfm = (mi - 30) / 60 * (ird(dofy, hi) - tfp1m) + ird(dofy, hi)
-                                shm = (mi - 30) / 60 * (prs(dofy, hi) - sh1m) + prs(dofy, hi)
-                                pptm = (mi - 30) / 60 * (ppt(dofy, hi) - gh1m) + ppt(dofy, hi)
-                                bewm = (mi - 30) / 60 * (bew(dofy, hi) - h) + bew(dofy, hi)
-                                zlage = (mi - 30) / 60 * (ghlum(dofy, hi) - hzm) + ghlum(dofy, hi)
-                                ddm = d
+                                tam = (mi - 30) / 60 * (ta(dofy, hi) - ta1) + ta(dofy, hi)
+                                ffm = (mi - 30) / 60 * (ff(dofy, hi) - ff1) + ff(dofy, hi)
+                                tatpm = (mi - 30) / 60 * (tatp(dofy, hi) - tatp1) + tatp(dofy, hi)
+                                irum = (mi - 30) / 60 * (iru(dofy, hi) - iru1) + iru(dofy, hi)
+                                irdm = (mi - 30) / 60 * (ird(dofy, hi) - ird1) + ird(dofy, hi)
+                                prsm = (mi - 30) / 60 * (prs(dofy, hi) - prs1) + prs(dofy, hi)
+                                pptm = (mi - 30) / 60 * (ppt(dofy, hi) - ppt1) + ppt(dofy, hi)
+                                bewm = (mi - 30) / 60 * (bew(dofy, hi) - bew1) + bew(dofy, hi)
+                                ghhm = (mi - 30) / 60 * (ghlum(dofy, hi) - ghh1) + ghlum(dofy, hi)
+                                ddm = dd1
                             End If
                             ' Minute of day is hi x 60 + mi; for example, 13:05 gives 785. A
                             ' generated minute value is used only when it is above -999 and ghmi
@@ -715,20 +715,20 @@ Public Module mnd_module1
                                 rec.fd(0, ldm) = bewm
                             End If
                             rec.fd(1, ldm) = ddm
-                            rec.fd(2, ldm) = lwm
-                            rec.fd(3, ldm) = lwm * 0.97
+                            rec.fd(2, ldm) = ffm
+                            rec.fd(3, ldm) = ffm * 0.97
                             rec.fd(4, ldm) = -999.0F
                             rec.fd(5, ldm) = pptm
-                            rec.fd(6, ldm) = shm
-                            rec.fd(7, ldm) = tfpm
-                            rec.fd(8, ldm) = rhcalc(luatpm, tfpm)
+                            rec.fd(6, ldm) = prsm
+                            rec.fd(7, ldm) = tam
+                            rec.fd(8, ldm) = rhcalc(tatpm, tam)
                             ' In this series, row 9 is ghmi minus dhmi, not bkz as in the other
                             ' series.
                             rec.fd(9, ldm) = ghmi(dofy, hi * 60 + mi) - dhmi(dofy, hi * 60 + mi)
                             rec.fd(10, ldm) = dhmi(dofy, hi * 60 + mi)
-                            rec.fd(11, ldm) = zlage
-                            rec.fd(12, ldm) = -rrrm
-                            rec.fd(13, ldm) = tfm
+                            rec.fd(11, ldm) = ghhm
+                            rec.fd(12, ldm) = -irum
+                            rec.fd(13, ldm) = irdm
                         Next mi
                     Next hi
                 Next dofm
@@ -829,12 +829,11 @@ Public Module mnd_module1
             End While
             connection1.Close()
         Catch ex As Exception
-            Dim message As String = ex.Message
             connection1.Close()
 
             ' Only the message survives the rethrow. The original exception type and stack trace
             ' are lost.
-            Throw New Exception(message)
+            Throw New Exception(ex.Message)
         End Try
     End Sub
 
